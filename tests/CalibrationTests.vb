@@ -1,6 +1,7 @@
 ' Each test starts a built program under Mono in a folder of its own, with UPV_READINGS naming the
 ' readings the UPx stand-in answers, and reads the files and the analyzer commands it leaves behind.
 Public Class CalibrationTests
+    Implements IDisposable
     Const DecoderProgram As String = "DecoderCal.exe"
     Const EncoderProgram As String = "SELDANORGPP1CommonEncoderCal.exe"
     ' The programs' Windows paths are plain file names in the working folder here.
@@ -14,6 +15,10 @@ Public Class CalibrationTests
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Folder, True)
     End Sub
 
     Private Shared Function Lines(ByVal Query As String, ByVal ParamArray Values() As Double) As IEnumerable(Of String)
@@ -111,5 +116,18 @@ Public Class CalibrationTests
         Assert.False(Exists(EncoderFile))
         Assert.False(Exists(MobileFile))
         Assert.Contains("> Syst:Mem:Str1 'ERR'", Output)
+    End Sub
+
+    <Fact>
+    Public Sub EncoderAcceptsASteadyPinNearZero()
+        WriteDecoderCalibration(-7.5)
+        Dim Pins = {0.49, 0.51, 0.52, 0.48, 0.5, 0.51, 0.49, 0.5, 0.52, 0.48, 0.5}
+        Run(EncoderProgram, EncoderReadings(Pins, {-10.0}))
+
+        ' The extra eleventh pin overwrites slot 1.
+        Dim Held = Pins.Take(10).ToArray()
+        Held(1) = Pins(10)
+        Assert.Equal(-6 - (Held.Average() + 7.5), Calibration(EncoderFile, "Encoder FS input level dBV"), 9)
+        Assert.True(Exists(MobileFile))
     End Sub
 End Class

@@ -231,7 +231,7 @@ Public Class Form1
                             UpperLimit = OutputLevelArray(Counter)
                         End If
                         If OutputLevelArray(Counter) < A Then
-                            Min = OutputLevelArray(Counter)
+                            A = OutputLevelArray(Counter)
                         End If
                         Average += VoltageArray(Counter)
                     Next
