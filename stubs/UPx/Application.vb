@@ -4,8 +4,6 @@
 ' by the environment variable UPV_READINGS, one "QUERY VALUE" a line; a query's last value repeats
 ' once its values are used up. A query the file does not list answers 9.91E37 and queues an error.
 ' Each command, query and answer is written to standard output.
-Imports System.Collections.Generic
-Imports System.IO
 
 Public Class Application
     Private ReadOnly ErrorQueue As New Queue(Of String)
