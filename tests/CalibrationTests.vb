@@ -31,6 +31,8 @@ Public Class CalibrationTests
         Dim Start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Program) & """") With {
             .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True}
         Start.EnvironmentVariables("UPV_READINGS") = Path.Combine(Folder, "readings.txt")
+        ' A locale with a decimal comma: the files and commands must still carry a decimal point.
+        Start.EnvironmentVariables("LANG") = "de_DE.UTF-8"
         Using Runner As Process = Process.Start(Start)
             Dim Output = Runner.StandardOutput.ReadToEndAsync()
             If Not Runner.WaitForExit(60000) Then Runner.Kill()
@@ -42,13 +44,13 @@ Public Class CalibrationTests
     Private Function Calibration(ByVal Name As String, ByVal Header As String) As Double
         Dim Content = File.ReadAllLines(Path.Combine(Folder, Name))
         Assert.Equal(Header, Content(0))
-        Return Double.Parse(Content(1))
+        Return Double.Parse(Content(1), Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>The number a command carried, e.g. -3.3 from "> SOURce:VOLTage:REFerence -3.3 DBV".</summary>
     Private Shared Function Sent(ByVal Output As String, ByVal Command As String) As Double
         Dim Line = Output.Split({vbLf}, StringSplitOptions.None).Single(Function(Text) Text.StartsWith("> " & Command & " "))
-        Return Double.Parse(Line.Split(" "c)(2))
+        Return Double.Parse(Line.Split(" "c)(2), Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Private Function Exists(ByVal Name As String) As Boolean
@@ -60,7 +62,7 @@ Public Class CalibrationTests
     End Function
 
     Private Sub WriteDecoderCalibration(ByVal Level As Double)
-        File.WriteAllLines(Path.Combine(Folder, DecoderFile), {"Decoder FS output level dBV", Level.ToString()})
+        File.WriteAllLines(Path.Combine(Folder, DecoderFile), {"Decoder FS output level dBV", Level.ToString(Globalization.CultureInfo.InvariantCulture)})
     End Sub
 
     <Fact>

@@ -252,7 +252,7 @@ Public Class Form1
                 Label1.Text = "Writing result"
                 FileOpen(4, PathName, OpenMode.Output)
                 PrintLine(4, "Decoder FS output level dBV")
-                PrintLine(4, Result.ToString)
+                PrintLine(4, Result.ToString(Globalization.CultureInfo.InvariantCulture))
                 FileClose(4)
                 Label1.Text = "Done"
             End If

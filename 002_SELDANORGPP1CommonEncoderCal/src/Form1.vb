@@ -389,13 +389,13 @@ Public Class Form1
                 Label1.Text = "Writing encoder calibration"
                 FileOpen(4, EncoderCalPathName, OpenMode.Output)
                 PrintLine(4, "Encoder FS input level dBV")
-                PrintLine(4, EncoderCal.ToString)
+                PrintLine(4, EncoderCal.ToString(Globalization.CultureInfo.InvariantCulture))
                 FileClose(4)
 
                 Label1.Text = "Writing encoder calibration"
                 FileOpen(3, MobileCalPathName, OpenMode.Output)
                 PrintLine(3, "Mobile FS output level dBV")
-                PrintLine(3, EncoderFSDLCal.ToString)
+                PrintLine(3, EncoderFSDLCal.ToString(Globalization.CultureInfo.InvariantCulture))
                 FileClose(3)
 
                 Label1.Text = "Done"
@@ -404,9 +404,9 @@ Public Class Form1
                 UPVCommand("MMEMory:LOAD:STATe 'C:\Program Files\Bellefen&Prisator\CMUCal_PESQ\DL_PESQ.SET'")
                 ' The reference is set 3 dB above the encoder full-scale level, e.g. -8 becomes -5
                 ' DBV.
-                UPVCommand("SOURce:VOLTage:REFerence " + (EncoderCal + 3).ToString + " DBV")
+                UPVCommand("SOURce:VOLTage:REFerence " + (EncoderCal + 3).ToString(Globalization.CultureInfo.InvariantCulture) + " DBV")
 
-                UPVCommand("SENSe:VOLTage:RANGe:VALue " + PowerSupply.ToString + " V")
+                UPVCommand("SENSe:VOLTage:RANGe:VALue " + PowerSupply.ToString(Globalization.CultureInfo.InvariantCulture) + " V")
 
             End If
 
