@@ -80,7 +80,7 @@ Public Class Form1
         Do
            UPV.Write("SYST:ERR?")
            ErrorString = UPV.Read
-        Loop Until ErrorString.Substring(0, 1) = "0"
+        Loop Until ErrorString.StartsWith("0")
     End Sub
 
     Private Sub UPVCommand(ByVal CommandString As String)
@@ -136,6 +136,7 @@ Public Class Form1
             Result = ReadString
         Catch ex As Exception
             MessageBox.Show("UPV query error")
+            Throw
         End Try
 
         Return Result
@@ -202,6 +203,7 @@ Public Class Form1
             DecoderCalibration = Result
 
         Catch ex As Exception
+            DecoderCalibration = NaN
             UPVCommand("Output Off")
             ReDim Preserve Errors(Errors.Length)
             Errors(Errors.Length - 1) = ex.ToString
@@ -264,9 +266,13 @@ Public Class Form1
             Me.Close()
 
         Catch ex As Exception
+            FileClose(4)
             ReDim Preserve Errors(Errors.Length)
             Errors(Errors.Length - 1) = ex.ToString
-            UPVCommand("Syst:Mem:Str1 'ERR'")
+            Try
+                UPVCommand("Syst:Mem:Str1 'ERR'")
+            Catch
+            End Try
             Me.Close()
         End Try
 

@@ -86,7 +86,7 @@ Public Class Form1
         Do
             UPV.Write("SYST:ERR?")
             Answer = UPV.Read()
-        Loop Until Answer.Substring(0, 1) = "0"
+        Loop Until Answer.StartsWith("0")
     End Sub
     ''' <summary>
     ''' Sends the command and then pops one entry from the error queue; a nonzero code is recorded
@@ -145,6 +145,7 @@ Public Class Form1
 
         Catch ex As Exception
             MessageBox.Show("UPV query error")
+            Throw
         End Try
     End Function
 
@@ -341,6 +342,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
+            FileClose(1)
             ReDim Preserve Errors(Errors.Length)
             Errors(Errors.Length - 1) = "Error while reading decoder calibration"
             Return NaN
@@ -421,10 +423,14 @@ Public Class Form1
             Me.Close()
 
         Catch ex As Exception
-            UPVCommand("Syst:Mem:Str1 'Error'")
+            FileClose(4)
             ReDim Preserve Errors(Errors.Length)
             Errors(Errors.Length - 1) = ex.ToString
-            UPVCommand("Syst:Mem:Str1 'ERR'")
+            Try
+                UPVCommand("Syst:Mem:Str1 'Error'")
+                UPVCommand("Syst:Mem:Str1 'ERR'")
+            Catch
+            End Try
 
             Me.Close()
         End Try
