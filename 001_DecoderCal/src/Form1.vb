@@ -47,7 +47,7 @@ Public Class Form1
 
         Try
             UPV.InitTCP(Input)  'initiate 
-            UPV.Timeout = &HEA61             'initilaize time out of UPV remote control ports 
+            UPV.Timeout = 60001            'initilaize time out of UPV remote control ports 
             ' Polls the error queue up to 10001 times until it answers "0". If it never does, the
             ' result is False, but Form1_Load does not check it.
             Do

@@ -56,7 +56,7 @@ Public Class Form1
         Dim Success As Boolean = False
         Try
             UPV.InitTCP(Input)
-            UPV.Timeout = 60000 + 1
+            UPV.Timeout = 60001
 
             Do
                 UPV.Write("SYST:ERR?")
