@@ -90,9 +90,6 @@ Public Class Form1
         UPV.Write("Syst:Err?")
         Do
             ErrorString = UPV.Read
-            If ErrorString = String.Empty Then
-            End If
-
         Loop Until ErrorString <> String.Empty
         ' Any error reply other than "0" is recorded and ends the program. Application.Exit
         ' returns, so the caller goes on running after it.
@@ -123,9 +120,6 @@ Public Class Form1
             UPV.Write("Syst:Err?")
             Do
                 ErrorString = UPV.Read
-                If ErrorString = String.Empty Then
-                End If
-
             Loop Until ErrorString <> String.Empty
             If Not ErrorString.StartsWith("0") Then
                 UPVError = True

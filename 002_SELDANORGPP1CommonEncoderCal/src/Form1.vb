@@ -100,8 +100,6 @@ Public Class Form1
         ' Loops until any reply arrives; only UPV.Timeout bounds each read.
         Do
             ErrorMessage = UPV.Read
-            If ErrorMessage = String.Empty Then
-            End If
         Loop While ErrorMessage = String.Empty
 
         If Not ErrorMessage.StartsWith("0") Then
@@ -130,9 +128,6 @@ Public Class Form1
             UPV.Write("Syst:Err?")
             Do
                 Answer2 = UPV.Read
-
-                If Answer2 = String.Empty Then
-                End If
             Loop While Answer2 = String.Empty
 
             If Not Answer2.StartsWith("0") Then
