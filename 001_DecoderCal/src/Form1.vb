@@ -40,7 +40,6 @@ Public Class Form1
     End Sub
 
     Private Function InitiateUpx(ByVal Input As String) As Boolean
-        Dim ErrorMessage As String = String.Empty
         Dim ConnectionEstablished As Boolean = False  'in case initiation of communication is successful set to true
         Dim Counter As Integer = 0
         Dim ErrorString As String
@@ -146,7 +145,6 @@ Public Class Form1
         Dim Measurements As Integer
         Dim AnwString As String
         Dim StartTime As Integer
-        Dim Found As Boolean = False
         Dim Result As Double = NaN
 
         Try

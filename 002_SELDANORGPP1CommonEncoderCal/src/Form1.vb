@@ -157,17 +157,15 @@ Public Class Form1
     ''' </summary>
     Private Function EncoderCalibration(ByVal DecoderCalValue) As ValuePair
         Dim Counter As Integer
-        Dim OutputLevel, Voltage, Voltage_DBV As Double
-        Dim VoltageArray(9), Average, Max, Min, A, B, C, D, OutputLevelArray(9) As Double
+        Dim Voltage_DBV As Double
+        Dim VoltageArray(9), Average, Max, Min, A, D, OutputLevelArray(9) As Double
         Dim ALCAvailable As Boolean
         Dim Answer As String
-        Dim UpperLimit, LowerLimit As Double
+        Dim UpperLimit As Double
 
         'default ALC instable
         ALCAvailable = False
         Dim EncoderValue As ValuePair
-        Dim UPVBlocked As Boolean = False
-        LowerLimit = 1000000000
 
         'Set Default return value
         Voltage_DBV = NaN
