@@ -137,7 +137,7 @@ Public Class Form1
 
     Private Function DecoderCalibration() As Double
         Dim SteadyState As Boolean = False
-        Dim Meaning As Double
+        Dim Mean As Double
         Dim MinValue As Double
         Dim MaxLevel As Double
         Dim Level(9) As Double
@@ -166,20 +166,20 @@ Public Class Form1
                 Level(Count) = Val(AnwString)                                      'read value from UPV (nyquist LF level)
                 MaxLevel = -1000
                 MinValue = 1000
-                Meaning = 0
+                Mean = 0
                 For Measurements = 0 To 9
                     If Level(Measurements) > MaxLevel Then MaxLevel = Level(Measurements)   'determme highest and lowest proof formant value
                     If Level(Measurements) < MinValue Then MinValue = Level(Measurements)   'find highest and lowest value
-                    Meaning = Meaning + Level(Measurements)                             'calculate meaning of proof formant level values
+                    Mean = Mean + Level(Measurements)                             'calculate mean of proof formant level values
                 Next
-                Meaning = Meaning / 10
+                Mean = Mean / 10
                 ' Steady means the mean of the last ten readings is between -60 and 200 and their
                 ' spread is below 0.2. For example, readings from -3.05 to -2.90 have a spread of
                 ' 0.15 and pass.
-                SteadyState = Meaning > -60 And Meaning < 200 And MaxLevel - MinValue < 0.2     'test whether meaning value is steady state
+                SteadyState = Mean > -60 And Mean < 200 And MaxLevel - MinValue < 0.2     'test whether mean value is steady state
             Loop Until Environment.TickCount > StartTime + 10000 Or SteadyState = True
             If SteadyState = True And Not UPVError Then
-                Result = Meaning
+                Result = Mean
             Else
                 Result = NaN                                                                   'in case of no steady state condition ouput voltage level = nan
                 ' Any other failure is reported as too small, including a mean outside the range
