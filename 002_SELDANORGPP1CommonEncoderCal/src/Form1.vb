@@ -113,30 +113,30 @@ Public Class Form1
     ''' Waits 50 ms after writing, and sends the query again whenever an empty reply is read.
     ''' </summary>
     Private Function UPVQuery(ByVal QueryString As String) As String
-        Dim Answer1, Answer2 As String
+        Dim Reply, ErrorMessage As String
         Try
             UPV.Write(QueryString)
             Delay(50)
 
             Do
-                Answer1 = UPV.Read()
-                If Answer1 = String.Empty Then
+                Reply = UPV.Read()
+                If Reply = String.Empty Then
                     UPV.Write(QueryString)
                 End If
-            Loop While Answer1 = String.Empty
+            Loop While Reply = String.Empty
 
             UPV.Write("Syst:Err?")
             Do
-                Answer2 = UPV.Read
-            Loop While Answer2 = String.Empty
+                ErrorMessage = UPV.Read
+            Loop While ErrorMessage = String.Empty
 
-            If Not Answer2.StartsWith("0") Then
+            If Not ErrorMessage.StartsWith("0") Then
                 UPVError = True
                 ReDim Preserve Errors(Errors.Length)
-                Errors(Errors.Length - 1) = Answer2
+                Errors(Errors.Length - 1) = ErrorMessage
                 Windows.Forms.Application.Exit()
             End If
-            Return Answer1
+            Return Reply
 
         Catch ex As Exception
             MessageBox.Show("UPV query error")
@@ -158,7 +158,7 @@ Public Class Form1
     Private Function EncoderCalibration(ByVal DecoderCalValue) As ValuePair
         Dim Counter As Integer
         Dim Voltage_DBV As Double
-        Dim VoltageArray(9), Average, Max, Min, A, D, OutputLevelArray(9) As Double
+        Dim VoltageArray(9), Average, Max, Min, LowerLimit, MobileLevel, OutputLevelArray(9) As Double
         Dim ALCAvailable As Boolean
         Dim Answer As String
         Dim UpperLimit As Double
@@ -169,7 +169,7 @@ Public Class Form1
 
         'Set Default return value
         Voltage_DBV = NaN
-        D = NaN
+        MobileLevel = NaN
         Try
 
             UPVCommand("*CLS")
@@ -212,7 +212,7 @@ Public Class Form1
                     Max = -1000
                     UpperLimit = -1000
                     Min = 1000
-                    A = 1000
+                    LowerLimit = 1000
                     Average = 0
                     For Counter = 0 To 9
                         If VoltageArray(Counter) > Max Then
@@ -224,8 +224,8 @@ Public Class Form1
                         If OutputLevelArray(Counter) > UpperLimit Then
                             UpperLimit = OutputLevelArray(Counter)
                         End If
-                        If OutputLevelArray(Counter) < A Then
-                            A = OutputLevelArray(Counter)
+                        If OutputLevelArray(Counter) < LowerLimit Then
+                            LowerLimit = OutputLevelArray(Counter)
                         End If
                         Average += VoltageArray(Counter)
                     Next
@@ -240,7 +240,7 @@ Public Class Form1
                     ' Shifts the -6 dBV source by the gap between the measured pin and the decoder
                     ' calibration, e.g. Average -7, DecoderCalValue -9: -6 - (-7 + 9) = -8 dBV.
                     Voltage_DBV = -6 - (Average - DecoderCalValue)
-                    D = UpperLimit - (Average - DecoderCalValue)
+                    MobileLevel = UpperLimit - (Average - DecoderCalValue)
                 Else
                     Voltage_DBV = NaN
                     ' The spread of the last pass decides which error text is logged.
@@ -261,7 +261,7 @@ Public Class Form1
             ' Output is switched off on every path, even where it was already switched off above.
             UPVCommand("Output Off")
             EncoderValue.AValue = Voltage_DBV
-            EncoderValue.BValue = D
+            EncoderValue.BValue = MobileLevel
             Return EncoderValue
 
         Catch ex As Exception
@@ -270,7 +270,7 @@ Public Class Form1
             ReDim Preserve Errors(Errors.Length)
             Errors(Errors.Length - 1) = ex.ToString
             EncoderValue.AValue = Voltage_DBV
-            EncoderValue.BValue = D
+            EncoderValue.BValue = MobileLevel
             Return EncoderValue
         End Try
 
